@@ -174,6 +174,7 @@ Public Class MainWindow
             Me.bullet_Remove_Start.Visibility = Visibility.Visible
             Me.WaitingProgressBar.Visibility = Visibility.Visible
             Me.WaitingProgressBar.Minimum = 0
+            Me.WaitingProgressBar.Value = 0
             ' Three steps, each adding 1 to Value: before removal, before install, after install.
             Me.WaitingProgressBar.Maximum = 3
             Me.WaitingProgressBar.Width = 150
