@@ -195,9 +195,10 @@ Public Class MainWindow
             processUNinstallMeldaVikInstaller.StartInfo.FileName = "MeldaVikInstaller4MeldaVik_Remove.bat"
             processUNinstallMeldaVikInstaller.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             processUNinstallMeldaVikInstaller.Start()
-            ' Blocks the UI thread until the script exits. The exit code is not read, so a script
-            ' that exits counts as finished.
+            ' Blocks the UI thread until the script exits. A script that ends with a failure code
+            ' throws too, so control goes to the Catch block.
             processUNinstallMeldaVikInstaller.WaitForExit()
+            If processUNinstallMeldaVikInstaller.ExitCode <> 0 Then Throw New Exception(processUNinstallMeldaVikInstaller.StartInfo.FileName & " is mislukt met foutcode " & processUNinstallMeldaVikInstaller.ExitCode)
             processUNinstallMeldaVikInstaller.Dispose()
 
             Me.bullet_Remove_End.Visibility = Visibility.Visible
@@ -223,6 +224,7 @@ Public Class MainWindow
             processInstallMeldaVikInstaller.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             processInstallMeldaVikInstaller.Start()
             processInstallMeldaVikInstaller.WaitForExit()
+            If processInstallMeldaVikInstaller.ExitCode <> 0 Then Throw New Exception(processInstallMeldaVikInstaller.StartInfo.FileName & " is mislukt met foutcode " & processInstallMeldaVikInstaller.ExitCode)
             processInstallMeldaVikInstaller.Dispose()
 
             Me.WaitingProgressBar.Value = Me.WaitingProgressBar.Value + 1
